@@ -382,7 +382,7 @@ Public Class ISHVBXEvaluator
                                 ' expressions become values before the outer call is rebuilt. A
                                 ' quoted literal argument stays quoted because of the re-quoting
                                 ' after Eval below.
-                                paramStrings(k) = evalVBExtenderFunctions(paramStrings(k))
+                                paramStrings(k) = evalVBExtenderFunctions(paramStrings(k).Trim)
                             Next
                             Dim func2Eval As String = funcName & "(" & Join(paramStrings, ",") & ")"
                             ' The rebuilt call starts with the prefix, so this recursion always
