@@ -29,7 +29,13 @@ Public Class ISHVBXEvaluator
         ' counted, even when CreateObject succeeds.
         Dim success As Boolean = (pEvalCntrl_InitTries < pEvalCntrl_InitTriesFailedMax)
         Try
-            pEvalCntrl = CreateObject("ScriptControl")
+            ' CreateObject throws when the control is not registered; that case goes to the
+            ' registration below.
+            Try
+                pEvalCntrl = CreateObject("ScriptControl")
+            Catch ex As Exception
+                pEvalCntrl = Nothing
+            End Try
 
             If pEvalCntrl Is Nothing Then
                 pEvalCntrl_InitTries += 1
@@ -86,6 +92,7 @@ Public Class ISHVBXEvaluator
                                  True)
         Catch ex As Exception
             Debug.Print("Err Initialize")
+            Return False
         End Try
 
         Return (pEvalCntrl IsNot Nothing) AndAlso (pRalteLio IsNot Nothing)
@@ -142,6 +149,7 @@ Public Class ISHVBXEvaluator
     Public Class RalteLio
 
         Private Const VBExtenderFunctionPrefix As String = "VBX_"
+        Private Const SyntaxErrorText As String = "TORTERIO_VBExtender SyntaxError"
 
 #Region "Funks Def"
 
@@ -349,6 +357,16 @@ Public Class ISHVBXEvaluator
             Return QuoteChar & QuoteChar
         End Function
         ''' <summary>
+        ''' A result to be spliced into a formula: text that the script engine would read as a name
+        ''' becomes a string literal. Numbers, literals and error texts stay as they are.
+        ''' </summary>
+        Private Function asLiteral(ByVal Str As String) As String
+            If IsNumeric(Str) OrElse Str.StartsWith("'") OrElse Str.StartsWith("""") OrElse Str.StartsWith(SyntaxErrorText) Then
+                Return Str
+            End If
+            Return addQuotes(Str, """")
+        End Function
+        ''' <summary>
         ''' finds all ISHVBScriptExtender-functions and runs them. the results will be herein-serted
         ''' </summary>
         ''' <param name="FormulaStr"></param>
@@ -365,7 +383,7 @@ Public Class ISHVBXEvaluator
                     Dim preStr As String = Left(FormulaStr, idxStart)
                     Dim postStr As String = Mid(FormulaStr, idxStart + 1)
                     're-get VBXfunc() without preString etc
-                    Dim funcName As String = Left(postStr, postStr.IndexOf("("c))
+                    Dim funcName As String = postStr.Split("("c)(0)
                     Dim bracketEndIdx As Integer = findMatchingBracket(postStr)
                     If bracketEndIdx > 1 Then
                         Dim nextPostStr As String = Mid(postStr, bracketEndIdx + 1)
@@ -382,7 +400,7 @@ Public Class ISHVBXEvaluator
                                 ' expressions become values before the outer call is rebuilt. A
                                 ' quoted literal argument stays quoted because of the re-quoting
                                 ' after Eval below.
-                                paramStrings(k) = evalVBExtenderFunctions(paramStrings(k).Trim)
+                                paramStrings(k) = asLiteral(evalVBExtenderFunctions(paramStrings(k).Trim))
                             Next
                             Dim func2Eval As String = funcName & "(" & Join(paramStrings, ",") & ")"
                             ' The rebuilt call starts with the prefix, so this recursion always
@@ -390,8 +408,13 @@ Public Class ISHVBXEvaluator
                             Dim evalResult As String = evalVBExtenderFunctions(func2Eval).ToString
                             ' The result is spliced back in and the whole text is scanned again.
                             ' This handles later VBX_ calls in the rest of the formula, until no
-                            ' prefix remains past position 0.
-                            erg = evalVBExtenderFunctions(preStr & evalResult & nextPostStr)
+                            ' prefix remains past position 0. An error text quotes the call, so it
+                            ' is returned as it is.
+                            If evalResult.StartsWith(SyntaxErrorText) Then
+                                erg = evalResult
+                            Else
+                                erg = evalVBExtenderFunctions(preStr & asLiteral(evalResult) & nextPostStr)
+                            End If
                         Else
                             erg = "TORTERIO_VBExtender SyntaxError at '" & funcName & "' (missing parameter in '" & FormulaStr & "')"
                         End If

@@ -22,6 +22,7 @@ Public Class EvaluatorTests
     <Fact>
     Public Sub SplicesNestedCallsWithQuotedArguments()
         Assert.Equal("""<True>""", ISHVBXEvaluator.VBXEvaluate("""<"" & VBX_like(VBX_StringPart(""a,b;c"", 2, "";""), ""c"") & "">"""))
+        Assert.Equal("""xAbc""", ISHVBXEvaluator.VBXEvaluate("""x"" & VBX_TVN(VBX_TNN(""1Abc2""))"))
     End Sub
 
     <Fact>
@@ -30,6 +31,7 @@ Public Class EvaluatorTests
                      ISHVBXEvaluator.VBXEvaluate("""x"" & VBX_TVN(""a1"""))
         Assert.Equal("TORTERIO_VBExtender SyntaxError at 'VBX_TVN' (missing parameter in '""x"" & VBX_TVN()')", _
                      ISHVBXEvaluator.VBXEvaluate("""x"" & VBX_TVN()"))
+        Assert.Equal("TORTERIO_VBExtender SyntaxError in " & vbCrLf & "VBX_TVN(1,2)", ISHVBXEvaluator.VBXEvaluate("""x"" & VBX_TVN(1, 2)"))
     End Sub
 
     <Fact>
