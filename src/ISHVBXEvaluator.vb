@@ -10,7 +10,7 @@ Public Class ISHVBXEvaluator
 
     '' Other vars ########################################################################################################################################################
     Private Shared pEvalCntrl As Object = Nothing
-    Public Shared pRalteLio As RalteLio = Nothing
+    Public Shared pVBExtender As VBExtender = Nothing
     Private Shared pIpcChannel As IpcChannel = Nothing
 
     Private Shared pEvalCntrl_InitTriesFailedMax As Integer = 4
@@ -81,21 +81,21 @@ Public Class ISHVBXEvaluator
         End Try
 
         Try
-            If pRalteLio Is Nothing Then
-                pRalteLio = New RalteLio
+            If pVBExtender Is Nothing Then
+                pVBExtender = New VBExtender
             End If
-            ' With the third argument True, the public members of RalteLio are callable in scripts
+            ' With the third argument True, the public members of VBExtender are callable in scripts
             ' without the "VBX." qualifier. If pEvalCntrl is Nothing, the exception is caught
             ' here.
             pEvalCntrl.AddObject("VBX", _
-                                 pRalteLio, _
+                                 pVBExtender, _
                                  True)
         Catch ex As Exception
             Debug.Print("Err Initialize")
             Return False
         End Try
 
-        Return (pEvalCntrl IsNot Nothing) AndAlso (pRalteLio IsNot Nothing)
+        Return (pEvalCntrl IsNot Nothing) AndAlso (pVBExtender IsNot Nothing)
     End Function
 
     Private Shared Function isInitialized() As Boolean
@@ -104,7 +104,7 @@ Public Class ISHVBXEvaluator
         Return erg
     End Function
     ''' <summary>
-    ''' Only the script control is dropped. pRalteLio stays and is reused and re-added by the next
+    ''' Only the script control is dropped. pVBExtender stays and is reused and re-added by the next
     ''' Initialize.
     ''' </summary>
     Public Shared Sub myFinalize()
@@ -133,11 +133,11 @@ Public Class ISHVBXEvaluator
 
             '' init and run command
             If Not isInitialized() Then
-                ' The return value is not checked. If initialization left pRalteLio unset, the
+                ' The return value is not checked. If initialization left pVBExtender unset, the
                 ' exception below turns into the returned text.
                 Initialize()
             End If
-            erg = pRalteLio.evalVBExtenderFunctions(Formula).ToString
+            erg = pVBExtender.evalVBExtenderFunctions(Formula).ToString
         Catch ex As Exception
             ' The exception message is returned as if it were the result.
             erg = ex.Message
@@ -146,7 +146,7 @@ Public Class ISHVBXEvaluator
     End Function
 
     '' Eval Class #######################################################################################################################################################
-    Public Class RalteLio
+    Public Class VBExtender
 
         Private Const VBExtenderFunctionPrefix As String = "VBX_"
         Private Const SyntaxErrorText As String = "TORTERIO_VBExtender SyntaxError"
