@@ -99,9 +99,7 @@ Public Class ISHVBXEvaluator
     End Function
 
     Private Shared Function isInitialized() As Boolean
-        Dim erg As Boolean = False
-        erg = (pEvalCntrl IsNot Nothing)
-        Return erg
+        Return (pEvalCntrl IsNot Nothing)
     End Function
     ''' <summary>
     ''' Only the script control is dropped. pVBExtender stays and is reused and re-added by the next
@@ -137,7 +135,7 @@ Public Class ISHVBXEvaluator
                 ' exception below turns into the returned text.
                 Initialize()
             End If
-            erg = pVBExtender.evalVBExtenderFunctions(Formula).ToString
+            erg = pVBExtender.evalVBExtenderFunctions(Formula)
         Catch ex As Exception
             ' The exception message is returned as if it were the result.
             erg = ex.Message
@@ -347,11 +345,10 @@ Public Class ISHVBXEvaluator
             Return Str
         End Function
         Private Function addQuotes(ByVal Str As String, ByVal QuoteChar As String) As String
-            Dim erg As String = Str
-            If Not erg Is Nothing AndAlso erg.Length > 0 Then
+            If Not Str Is Nothing AndAlso Str.Length > 0 Then
 
                 ' Existing outer quotes are stripped first, so a value is never quoted twice.
-                Return QuoteChar & removeQuotes(erg) & QuoteChar
+                Return QuoteChar & removeQuotes(Str) & QuoteChar
             End If
             ' Null or empty input becomes an empty string literal.
             Return QuoteChar & QuoteChar
@@ -375,7 +372,7 @@ Public Class ISHVBXEvaluator
         Public Function evalVBExtenderFunctions(ByVal FormulaStr As String) As String
             Dim erg As String = ""
             If Not FormulaStr Is Nothing AndAlso FormulaStr.Length > 0 Then
-                Dim idxStart As Integer = FormulaStr.ToString.ToUpper.IndexOf(VBExtenderFunctionPrefix.ToUpper)
+                Dim idxStart As Integer = FormulaStr.ToUpper.IndexOf(VBExtenderFunctionPrefix.ToUpper)
                 ' Index 0 means the text is itself a call. It goes whole to the script engine,
                 ' which finds VBX_ functions through the members added at Initialize. Only the
                 ' first prefix found by this case-insensitive search is expanded per pass.
@@ -405,7 +402,7 @@ Public Class ISHVBXEvaluator
                             Dim func2Eval As String = funcName & "(" & Join(paramStrings, ",") & ")"
                             ' The rebuilt call starts with the prefix, so this recursion always
                             ' lands in the script-engine branch.
-                            Dim evalResult As String = evalVBExtenderFunctions(func2Eval).ToString
+                            Dim evalResult As String = evalVBExtenderFunctions(func2Eval)
                             ' The result is spliced back in and the whole text is scanned again.
                             ' This handles later VBX_ calls in the rest of the formula, until no
                             ' prefix remains past position 0. An error text quotes the call, so it
