@@ -159,7 +159,7 @@ Public Class ISHVBXEvaluator
         ''' <param name="TrueVal"></param>
         ''' <param name="FalseVal"></param>
         ''' <remarks></remarks>
-        Public Shadows Function VBX_iif(ByVal Expression, ByVal TrueVal, ByVal FalseVal)
+        Public Function VBX_iif(ByVal Expression, ByVal TrueVal, ByVal FalseVal)
             ' The script engine evaluates the condition again. Both branch values were already
             ' evaluated before this call.
             Dim erg As Boolean = pEvalCntrl.Eval(CStr(Expression))
@@ -210,7 +210,7 @@ Public Class ISHVBXEvaluator
         ''' </summary>
         ''' <param name="Str"></param>
         ''' <remarks></remarks>
-        Public Overloads Function VBX_TVN(ByVal Str As String) As String
+        Public Function VBX_TVN(ByVal Str As String) As String
             '1xxxAbc -> "" xxxAbc -> xxxAbc -> xxx    Z.B Kapitelnummer
             'Hilfe                                  Anfunktionen "TORTERIO_TextVorNumber二..."
             Dim erg As String = ""
@@ -230,7 +230,7 @@ Public Class ISHVBXEvaluator
         ''' </summary>
         ''' <param name="Str"></param>
         ''' <remarks></remarks>
-        Public Overloads Function VBX_TNR(ByVal Str As String) As String
+        Public Function VBX_TNR(ByVal Str As String) As String
             '@@@     oder xx.xx.xx   -> xxx      (oder ohne '.' dazwischen)    Z.B Kapitelnummer
             'Hilfe  Anfunktionen "TORTERIO_TextNachRaute二..."
             Dim erg As String = ""
@@ -266,7 +266,7 @@ Public Class ISHVBXEvaluator
         ''' </summary>
         ''' <param name="Str"></param>
         ''' <remarks></remarks>
-        Public Overloads Function VBX_TNN(ByVal Str As String) As String
+        Public Function VBX_TNN(ByVal Str As String) As String
             'xxx00Abc -> Abc        Z.B Kapitelnamen
             'Hilfe  Anfunktionen "TORTERIO_TextNachNummer二..."
             Dim erg As String = ""
@@ -297,7 +297,7 @@ Public Class ISHVBXEvaluator
         ''' <param name="Part"></param>
         ''' <param name="SplitChar">(Kamaseparierter String) Der Splitter wird nochmals geteilt und alle Teile werden darauf getestet, ob sie mit L/R anfangen</param>
         ''' <remarks></remarks>
-        Public Overloads Function VBX_StringPart(ByVal Str As String, ByVal Part As Object, ByVal SplitChar As String) As String
+        Public Function VBX_StringPart(ByVal Str As String, ByVal Part As Object, ByVal SplitChar As String) As String
             'Hilfe  Anfunktionen "TORTERIO_StringPart二..."
             If Not Str Is Nothing AndAlso Str.Length > 0 Then
                 If Not SplitChar Is Nothing AndAlso SplitChar.Length > 0 Then
@@ -318,7 +318,7 @@ Public Class ISHVBXEvaluator
         ''' <param name="Str1"></param>
         ''' <param name="Str2"></param>
         ''' <remarks>Beispiel     TextVorNummer(Struktureigenschaft("ID")) = "@@@xxxx@@"</remarks>
-        Public Overloads Function VBX_like(ByVal Str1 As String, ByVal Str2 As String) As String
+        Public Function VBX_like(ByVal Str1 As String, ByVal Str2 As String) As String
             'Hilfe     Anfunktionen "TORTERIO_like二..."
             If Not Str1 Is Nothing AndAlso Str1.Length > 0 AndAlso Not Str2 Is Nothing AndAlso Str2.Length > 0 Then
                 ' This uses the VB.NET Like operator and not VBScript. The result is a quoted
