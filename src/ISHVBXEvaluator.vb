@@ -206,7 +206,7 @@ Public Class ISHVBXEvaluator
         End Function
 
         ''' <summary>
-        ''' TNR = Text Vor Zahl, liefert den Text vor der ersten Zahl zurück - sonst ""
+        ''' TVN = Text Vor Zahl, liefert den Text vor der ersten Zahl zurück - sonst ""
         ''' </summary>
         ''' <param name="Str"></param>
         ''' <remarks></remarks>
@@ -271,13 +271,13 @@ Public Class ISHVBXEvaluator
             'Hilfe  Anfunktionen "TORTERIO_TextNachNummer二..."
             Dim erg As String = ""
             If Not Str Is Nothing AndAlso Str.Length > 0 Then
-                Dim IdxStart As Boolean = False
+                Dim numberFound As Boolean = False
                 For i As Integer = 0 To Str.Length - 1
                     '!!! hier kein VB-built in "Like"- Operator benutzen, da das hier wieder eine VBScript Evaluierung auslösen würde !!!
                     If "0123456789".IndexOf(Str(i)) >= 0 Then
-                        IdxStart = True
+                        numberFound = True
                     Else
-                        If IdxStart = True Then
+                        If numberFound = True Then
                             ' Everything after the first run of digits is returned, including
                             ' later digits, so "ab1c2d" gives "c2d". The result is empty when
                             ' there is no digit or the string ends in digits.
