@@ -413,10 +413,10 @@ Public Class ISHVBXEvaluator
                                 erg = evalVBExtenderFunctions(preStr & asLiteral(evalResult) & nextPostStr)
                             End If
                         Else
-                            erg = "TORTERIO_VBExtender SyntaxError at '" & funcName & "' (missing parameter in '" & FormulaStr & "')"
+                            erg = SyntaxErrorText & " at '" & funcName & "' (missing parameter in '" & FormulaStr & "')"
                         End If
                     Else
-                        erg = "TORTERIO_VBExtender SyntaxError at '" & funcName & "' (missing matching bracket in '" & FormulaStr & "')"
+                        erg = SyntaxErrorText & " at '" & funcName & "' (missing matching bracket in '" & FormulaStr & "')"
                     End If
                 Else ' run vbscript:
                     Try
@@ -440,7 +440,7 @@ Public Class ISHVBXEvaluator
                                                 Nothing)
                         ' Errors come back as text in place of a result and are not thrown to the
                         ' caller.
-                        erg = "TORTERIO_VBExtender SyntaxError in " & vbCrLf & FormulaStr
+                        erg = SyntaxErrorText & " in " & vbCrLf & FormulaStr
                     End Try
                 End If
             End If
